@@ -1,3 +1,4 @@
+-- Data of the stand-in for the remote StudMgrBO1 server: the Students table its SQL runs on.
 CREATE TABLE Students (Id INTEGER PRIMARY KEY, Name TEXT NOT NULL, Course TEXT NOT NULL, Year INTEGER NOT NULL);
 INSERT INTO Students (Id, Name, Course, Year) VALUES
     (1, 'Ada Lovelace', 'Mathematics', 2),

@@ -65,10 +65,10 @@ Public Class ParserObjectTests
             Assert.Equal("Nothing", NextHeard())
             Assert.True(Completed.IsSet)
             Assert.False(Parser.InProgress)
+            Assert.True(Subscriber.Worker.Join(5000))
+            Assert.Equal(0, Subscriber.Heard.Count)
         Finally
-            ' Lets the suspended worker end, so that it holds up no test and the run's end.
             Subscriber.Release.Set()
-            Subscriber.Worker.Resume()
         End Try
     End Sub
 End Class

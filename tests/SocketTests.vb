@@ -47,13 +47,41 @@ Public Class SocketTests
         Server.StartListener()
         Dim Client As New ClientWinsockObject
         Try
-            For Each Sent In {"first", "second"}
+            For Each Sent In {"first", "second", New String("x"c, 6000)}
                 Client.Send("LOCALHOST", 18102, Sent)
                 Assert.Equal("127.0.0.1: " & Sent, Parent.NextHeard())
                 Dim Raised As String = Nothing
                 Assert.True(Events.TryTake(Raised, 5000))
                 Assert.Equal(Sent, Raised)
             Next
+        Finally
+            Server.StopListener()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SendsInQuickSuccessionEachArrive()
+        Dim Parent As New Recorder
+        Dim Server = Listen(18106, Parent)
+        Dim Client As New ClientWinsockObject
+        Try
+            Client.Send("127.0.0.1", 18106, "one")
+            Client.Send("127.0.0.1", 18106, "two")
+            Assert.Equal({"127.0.0.1: one", "127.0.0.1: two"}, {Parent.NextHeard(), Parent.NextHeard()}.OrderBy(Function(Line) Line))
+        Finally
+            Server.StopListener()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionClosedWithoutAMessageIsClosedByTheServer()
+        Dim Server = Listen(18107, New Recorder)
+        Try
+            Using Quiet As New TcpClient("127.0.0.1", 18107)
+                Quiet.Client.Shutdown(SocketShutdown.Send)
+                Quiet.Client.ReceiveTimeout = 5000
+                Assert.Equal(0, Quiet.Client.Receive(New Byte(0) {}))
+            End Using
         Finally
             Server.StopListener()
         End Try
@@ -93,11 +121,19 @@ Public Class SocketTests
     End Sub
 
     <Fact>
-    Public Sub StoppedListenerDetachesItsParentAndRefusesConnections()
+    Public Sub StoppedListenerDetachesItsParentRefusesConnectionsAndServesAgainOnRestart()
         Dim Parent As New Recorder
         Dim Server = Listen(18105, Parent)
         Server.StopListener()
         Assert.Null(Server.ParentObject)
         Assert.Throws(Of SocketException)(Sub() Call New TcpClient().Connect("127.0.0.1", 18105))
+        Server.ParentObject = Parent
+        Server.StartListener(18105)
+        Try
+            Call New ClientWinsockObject().Send("127.0.0.1", 18105, "again")
+            Assert.Equal("127.0.0.1: again", Parent.NextHeard())
+        Finally
+            Server.StopListener()
+        End Try
     End Sub
 End Class

@@ -55,12 +55,11 @@ Public Class ClientWinsockObject
             TCPIPPortNo = CInt(PortNumber)
         End If
 
-        ' Destination, port and message are shared fields, so a second Send before the worker
-        ' reads them replaces them.
         mMessage = Message
 
-        'mMessage passes the message to the worker thread
-        ClientThread = New Thread(AddressOf StartClient)
+        'a copy of this object passes destination, port and message to the worker thread,
+        'so a second Send can't replace them under it
+        ClientThread = New Thread(AddressOf CType(MemberwiseClone(), ClientWinsockObject).StartClient)
 
         'send the data to the socket
         ClientThread.Start()
@@ -77,7 +76,7 @@ Public Class ClientWinsockObject
         'as if the other thead is busy it is fine This thread
         'will only wait and block... it shouldn't create any problem
 
-        Dim oTcpClient As TcpClient
+        Dim oTcpClient As TcpClient = Nothing
 
         ' Connect or write failures are only printed to the console; the caller is never told.
         Try
@@ -89,12 +88,12 @@ Public Class ClientWinsockObject
             Buff = System.Text.Encoding.UTF8.GetBytes(mMessage.ToCharArray)
             oTcpClient.GetStream.Write(Buff, 0, Buff.Length)
 
-            oTcpClient.Close()
         Catch ex As Exception
             Console.WriteLine("Can't send:" & mMessage)
         Finally
-            ' Ends the worker thread in every case.
-            ClientThread.Abort()
+            ' Closes the connection and ends this worker thread in every case.
+            If oTcpClient IsNot Nothing Then oTcpClient.Close()
+            Thread.CurrentThread.Abort()
         End Try
 
     End Sub

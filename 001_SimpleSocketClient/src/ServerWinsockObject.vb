@@ -82,6 +82,7 @@ Public Class ServerWinsockObject
 
         oListener = New TcpListener(LocalEndPoint, _portno)
         oListener.Start()
+        bStopListener = False
 
         Dim ListenThread As New Thread(AddressOf AcceptConnection)
         ' The accept loop runs on its own thread, so StartListener returns at once.
@@ -91,66 +92,70 @@ Public Class ServerWinsockObject
 #End Region
 #Region " ProcessRequest "
 
-    Protected Sub ProcessRequest()
+    Protected Sub ProcessRequest(ByVal WorkSocket As Net.Sockets.Socket)
 
-        ' VB array bounds are inclusive, so this holds 5001 bytes; one Receive reads at most that
-        ' many and the rest is not read.
+        ' VB array bounds are inclusive, so this holds 5001 bytes; a longer message takes
+        ' several receives, gathered in Received.
         Dim Buffer(5000) As Byte
         Dim BufferLen As Integer
+        Dim Received As New IO.MemoryStream
 
         Dim thisThread As Thread = Thread.CurrentThread
-        ' The connection is accepted here, on the worker thread, after AcceptConnection saw it
-        ' pending; the accept loop itself never accepts.
-        Dim WorkSocket As Net.Sockets.Socket = oListener.AcceptSocket()
 
         Dim Message As String
         Dim RemoteEndPointIP As String
 
-        ' Polls until data arrives, the peer disconnects, or StopListener sets the flag.
-        Do Until bStopListener
+        ' Polls until the peer disconnects or StopListener sets the flag.
+        Try
+            Do Until bStopListener
 
-            ' check the socket for available data
-            If WorkSocket.Available > 0 Then
-                ' if this method gets called, there is at least one character available.
-                ' read the socket, get the contents of the input
-                ' stream, and write it to the client object
+                ' check the socket for available data
+                If WorkSocket.Available > 0 Then
+                    ' if this method gets called, there is at least one character available.
+                    ' read the socket and keep the contents of the input stream
 
-                BufferLen = WorkSocket.Receive(Buffer, Buffer.Length, 0)
+                    BufferLen = WorkSocket.Receive(Buffer, Buffer.Length, 0)
+                    Received.Write(Buffer, 0, BufferLen)
+                ElseIf WorkSocket.Poll(0, SelectMode.SelectRead) AndAlso WorkSocket.Available = 0 Then
+                    ' Readable with nothing to read: the peer has closed, so the message is
+                    ' whole; each connection delivers exactly one message.
+                    If Received.Length > 0 Then
+                        SyncLock thisThread
+                            ' we have to translate to unicode to read the information
+                            Message = Encoding.UTF8.GetString(Received.ToArray())
+                            ' Only the sender's address text is kept; the port is dropped.
+                            RemoteEndPointIP = IPAddress.Parse(CType(WorkSocket.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()).ToString
 
-                SyncLock thisThread
-                    ' we have to translate to unicode to read the information
-                    Message = Encoding.UTF8.GetString(Buffer, 0, BufferLen)
-                    ' Only the sender's address text is kept; the port is dropped.
-                    RemoteEndPointIP = IPAddress.Parse(CType(WorkSocket.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()).ToString
+                            ' send event to parent object
+                            NotifyParentObject(RemoteEndPointIP, Message)
 
-                    ' send event to parent object
-                    NotifyParentObject(RemoteEndPointIP, Message)
+                            RaiseEvent OnMessage(Message)  'If subscription was made  Then raise event
+                        End SyncLock
+                    End If
+                    Exit Do
+                End If
 
-                    RaiseEvent OnMessage(Message)  'If subscription was made  Then raise event
-                End SyncLock
-                ' Leaving after the first receive makes each connection deliver exactly one
-                ' message.
-                Exit Do
-            End If
+                ' check whether the socket is still connected
+                ' if it is not, decrement our thread counter and
+                ' exit from the thread function
 
-            ' check whether the socket is still connected
-            ' if it is not, decrement our thread counter and
-            ' exit from the thread function
+                If WorkSocket.Connected = False Then
+                    Exit Do
+                End If
 
-            If WorkSocket.Connected = False Then
-                Exit Do
-            End If
+            Loop
+        Catch ex As SocketException
+            ' A connection reset by the peer ends this connection only.
+        Finally
+            ' Close the socket
+            WorkSocket.Close()
 
-        Loop
-
-        ' Close the socket
-        WorkSocket.Close()
-
-        SyncLock thisThread
-            ' Pairs with the increment in AcceptConnection, so the count tracks open request
-            ' threads.
-            ActiveThreads = ActiveThreads - 1
-        End SyncLock
+            SyncLock Me
+                ' Pairs with the increment in AcceptConnection, so the count tracks open request
+                ' threads.
+                ActiveThreads = ActiveThreads - 1
+            End SyncLock
+        End Try
 
 
     End Sub
@@ -194,9 +199,10 @@ Public Class ServerWinsockObject
                     ' determine how many connections are currently
                     ' open.
 
+                    ' The connection is accepted here, so the next pass no longer sees it pending.
                     Dim RequestThread As New Thread(AddressOf ProcessRequest)
-                    RequestThread.Start()
-                    SyncLock RequestThread
+                    RequestThread.Start(oListener.AcceptSocket())
+                    SyncLock Me
                         ActiveThreads = ActiveThreads + 1
                     End SyncLock
                 End If

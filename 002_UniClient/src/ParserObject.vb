@@ -68,7 +68,7 @@ Public Class ParserObject
             mRecordset = Nothing
             RaiseEvent DataFetchComplete(Nothing)
             GC.Collect()
-        Catch
+        Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException
             ' Errors after Cancel are not reported, since Cancel has already sent Notify(Nothing)
             ' to the subscriber.
             If Not IsAborted Then
@@ -93,7 +93,7 @@ Public Class ParserObject
         If Not s Is Nothing Then
             If s.IsAlive Then
                 IsAborted = True
-                s.Suspend()
+                s.Abort()
                 s = Nothing
 
                 RemoteObject = Nothing

@@ -58,6 +58,8 @@ Module Module1
                     End If
                 End If
             Catch ex As Exception
+                ' A failure exits with code 1, so that scripts see it in silent mode too.
+                Environment.ExitCode = 1
                 If Not silent Then
                     MsgBox(ex.Message, MsgBoxStyle.Exclamation, "regasm32")
                 End If

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 Public Class ParserObject
     Public Event DataFetchComplete(ByVal vData)
     Dim RemoteObject,_Subscriber As Object
-    Dim s As System.Threading.Thread
+    Dim WorkerThread As System.Threading.Thread
     Dim _Server As String
     Dim _Session As String
     Dim _Source As String
@@ -33,8 +33,8 @@ Public Class ParserObject
     Public ReadOnly Property InProgress() As Boolean
         Get
             ' Returns False when no fetch has started or after Cancel.
-            If s IsNot Nothing Then
-                InProgress = s.IsAlive
+            If WorkerThread IsNot Nothing Then
+                InProgress = WorkerThread.IsAlive
             End If
         End Get
     End Property
@@ -42,16 +42,16 @@ Public Class ParserObject
     Public Function GetRecordset(ByVal Session As String, ByVal Source As String, Optional ByVal MaxRecords As Object = 0, Optional ByVal Updateble As Boolean = False)
         ' A fetch still running is cancelled first, because the worker thread reads these shared
         ' fields.
-        If s IsNot Nothing Then Cancel()
+        If WorkerThread IsNot Nothing Then Cancel()
         _Session = Session
         _Source = Source
         _MaxRecords = MaxRecords
         _Updateble = Updateble
-        s = New System.Threading.Thread(AddressOf InterfaceThreading)
+        WorkerThread = New System.Threading.Thread(AddressOf InterfaceThreading)
         ' The thread must be marked STA before Start, so the COM server object created on it lives
         ' in a single-threaded apartment.
-        s.ApartmentState = System.Threading.ApartmentState.STA
-        s.Start()
+        WorkerThread.ApartmentState = System.Threading.ApartmentState.STA
+        WorkerThread.Start()
     End Function
 
     <ComVisible(True)> _
@@ -90,11 +90,11 @@ Public Class ParserObject
     End Sub
 
     Public Function Cancel()
-        If Not s Is Nothing Then
-            If s.IsAlive Then
+        If Not WorkerThread Is Nothing Then
+            If WorkerThread.IsAlive Then
                 IsAborted = True
-                s.Abort()
-                s = Nothing
+                WorkerThread.Abort()
+                WorkerThread = Nothing
 
                 RemoteObject = Nothing
                 _Subscriber.Notify(Nothing)

@@ -78,9 +78,9 @@ Public Class ServerWinsockObject
 
         ' Listens only on the first address DNS returns for this machine's host name, not on all
         ' interfaces, so clients must connect to that address.
-        Dim LocalEndPoint As IPAddress = System.Net.Dns.Resolve(System.Net.Dns.GetHostName).AddressList(0)
+        Dim LocalAddress As IPAddress = System.Net.Dns.Resolve(System.Net.Dns.GetHostName).AddressList(0)
 
-        oListener = New TcpListener(LocalEndPoint, _portno)
+        oListener = New TcpListener(LocalAddress, _portno)
         oListener.Start()
         bStopListener = False
 

@@ -85,7 +85,7 @@ Public Class ClientWinsockObject
             'write the mMessage to the socket
 
             Dim Buff() As Byte
-            Buff = System.Text.Encoding.UTF8.GetBytes(mMessage.ToCharArray)
+            Buff = Encoding.UTF8.GetBytes(mMessage)
             oTcpClient.GetStream.Write(Buff, 0, Buff.Length)
 
         Catch ex As Exception

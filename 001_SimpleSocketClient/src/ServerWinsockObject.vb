@@ -124,7 +124,7 @@ Public Class ServerWinsockObject
                             ' we have to translate to unicode to read the information
                             Message = Encoding.UTF8.GetString(Received.ToArray())
                             ' Only the sender's address text is kept; the port is dropped.
-                            RemoteEndPointIP = IPAddress.Parse(CType(WorkSocket.RemoteEndPoint, System.Net.IPEndPoint).Address.ToString()).ToString
+                            RemoteEndPointIP = CType(WorkSocket.RemoteEndPoint, IPEndPoint).Address.ToString()
 
                             ' send event to parent object
                             NotifyParentObject(RemoteEndPointIP, Message)
@@ -166,7 +166,7 @@ Public Class ServerWinsockObject
         ' dropped and OnMessage is still raised.
         On Error Resume Next
         If _ParentObject IsNot Nothing Then _
-                _ParentObject.Notify(RemoteEndPointIP.ToString, Notification.ToString)
+                _ParentObject.Notify(RemoteEndPointIP, Notification)
     End Sub
 #End Region
 #Region " AcceptConnection "
